@@ -105,4 +105,47 @@ Public Class FileEditTest
         Assert.Equal("C:\a\file.txt", Shortened("C:\a\file.txt", 5))
         Assert.Equal("C:\a\b\file.txt", Shortened("C:\a\b\file.txt", 50))
     End Sub
+
+    Private Function NewFile(ByVal name As String) As String
+        Dim file As String = Path.Combine(Dir, name)
+        Directory.CreateDirectory(Path.GetDirectoryName(file))
+        IO.File.WriteAllText(file, name)
+        Return file
+    End Function
+
+    <Fact>
+    Public Sub DeleteFilesToRecycleBinMovesIntoTheTrash()
+        Dim data As String = Path.Combine(Dir, "data")
+        Environment.SetEnvironmentVariable("XDG_DATA_HOME", data)
+        Dim file As String = NewFile("bin.txt")
+        Assert.True(Fe.DeleteFilesToRecycleBin(New ArrayList({file}), True))
+        Assert.False(IO.File.Exists(file))
+        Assert.Equal("bin.txt", IO.File.ReadAllText(Path.Combine(data, "Trash", "files", "bin.txt")))
+        Assert.Contains("Path=" & file, IO.File.ReadAllText(Path.Combine(data, "Trash", "info", "bin.txt.trashinfo")))
+        Assert.False(Fe.DeleteFilesToRecycleBin(New ArrayList({file}), True))
+    End Sub
+
+    <Fact>
+    Public Sub MoveFilesIntoAFolderOrOntoTargets()
+        Dim file As String = NewFile("m.txt")
+        Assert.Equal(0, Fe.MoveFiles(New ArrayList({file}), Path.Combine(Dir, "to"), True))
+        Assert.False(IO.File.Exists(file))
+        Assert.Equal("m.txt", IO.File.ReadAllText(Path.Combine(Dir, "to", "m.txt")))
+        Assert.Equal(0, Fe.MoveFiles(New ArrayList({Path.Combine(Dir, "to", "m.txt")}), New ArrayList({Path.Combine(Dir, "n.txt")}), True))
+        Assert.Equal("m.txt", IO.File.ReadAllText(Path.Combine(Dir, "n.txt")))
+        Assert.NotEqual(0, Fe.MoveFiles(New ArrayList({file}), Dir, True))
+    End Sub
+
+    <Fact>
+    Public Sub CopyFilesIntoAFolderOrOntoTargets()
+        Dim file As String = NewFile("c.txt")
+        Assert.Equal(0, Fe.CopyFiles(New ArrayList({file}), Path.Combine(Dir, "to"), True))
+        Assert.Equal("c.txt", IO.File.ReadAllText(Path.Combine(Dir, "to", "c.txt")))
+        Assert.Equal(0, Fe.CopyFiles(New ArrayList({file}), Dir, True))
+        Assert.Equal("c.txt", IO.File.ReadAllText(Path.Combine(Dir, "c - Copy.txt")))
+        Assert.Equal(0, Fe.CopyFiles(New ArrayList({file}), New ArrayList({Path.Combine(Dir, "d.txt")}), True))
+        Assert.Equal("c.txt", IO.File.ReadAllText(Path.Combine(Dir, "d.txt")))
+        Assert.Equal("c.txt", IO.File.ReadAllText(file))
+        Assert.NotEqual(0, Fe.CopyFiles(New ArrayList({Path.Combine(Dir, "none.txt")}), Dir, True))
+    End Sub
 End Class

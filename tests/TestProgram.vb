@@ -1,5 +1,8 @@
 Imports System.Runtime.InteropServices
 
+' Forms and the settings file are shared, so the tests run one after another.
+<Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Runs the tests, then ends the process at once: Mono aborts at random in its own shutdown after
 ''' the runner's threads have finished, which would turn a green run into exit code 134.
