@@ -4,11 +4,16 @@ Imports System.IO
 Imports Xunit
 
 Public Class FileEditTest
+    Implements IDisposable
     Private ReadOnly Fe As New ClFileEdit
     Private ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "CalvaNiaFileEdit" & Guid.NewGuid.ToString("N"))
 
     Public Sub New()
         Directory.CreateDirectory(Dir)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(Dir, True)
     End Sub
 
     ''' <summary>
