@@ -152,7 +152,6 @@ static int trash(const char *path) {
     snprintf(files, sizeof files, "%s/files", base);
     snprintf(info, sizeof info, "%s/info", base);
     if (make_dirs(files) || make_dirs(info)) return errno ? errno : EIO;
-    if (access(path, F_OK) != 0) return errno;
     if (realpath(path, full) == NULL) return errno;
     const char *name = base_name(full);
     join(target, sizeof target, files, name);
@@ -184,7 +183,11 @@ int SHFileOperationA(SHFILEOPSTRUCT *op) {
     for (const char *from = op->pFrom; from != NULL; from = next_entry(from)) {
         char target[4096];
         int rc;
-        if (access(from, F_OK) != 0) { result = errno; continue; }
+        if (access(from, F_OK) != 0) {
+            result = errno;
+            if (op->fFlags & FOF_MULTIDESTFILES) to = next_entry(to);
+            continue;
+        }
         if (op->wFunc == FO_DELETE) {
             rc = (op->fFlags & FOF_ALLOWUNDO) ? trash(from) : remove_tree(from);
         } else if (op->wFunc == FO_MOVE || op->wFunc == FO_COPY) {
