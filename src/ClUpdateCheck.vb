@@ -2,8 +2,8 @@ Imports System.Globalization
 Imports System.Windows.Forms
 
 Public Class ClUpdateCheck
-    Private Const BasUrlExt As String = "http://updates.example/extern/"
-    Private Const BasUrlInt As String = "http://intern.example/Software/CounterInt/"
+    Private Const BasUrlExt As String = "https://updates.example/extern/"
+    Private Const BasUrlInt As String = "https://intern.example/Software/CounterInt/"
     Public Event NewVersionAvailable()
     Private Wb As WebBrowser
     Private VersionCheck As String = "Version Check"
