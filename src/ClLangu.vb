@@ -309,6 +309,8 @@ Public Class ClLangu
     End Sub
     Private Sub ComboBoxTranslate(ByVal box As ComboBox)      ' translate the items of a combobox
         For i As Integer = 0 To box.Items.Count - 1
+            ' Only strings are translated, and a bound list's items can't be replaced.
+            If box.DataSource IsNot Nothing Or Not TypeOf box.Items(i) Is String Then Continue For
             Dim tc As String = CStr(box.Items(i))
             ' Items are keyed by position, for example "FrmMainCbxUnitBox0". Inserting or
             ' reordering items shifts every later key.
@@ -451,15 +453,14 @@ Public Class ClLangu
         For Each tsi As ToolStripItem In cms.Items
             If TypeOf (tsi) Is ToolStripSeparator Then Continue For
             tsi.Font = fo
-            SetFontToolStripMenuItems(DirectCast(tsi, ToolStripMenuItem), fo)
+            If TypeOf (tsi) Is ToolStripMenuItem Then SetFontToolStripMenuItems(DirectCast(tsi, ToolStripMenuItem), fo)
         Next
     End Sub
     Private Sub SetFontToolStripMenuItems(ByVal tsm As ToolStripMenuItem, ByVal fo As System.Drawing.Font)  'Set font of all subitems
         For Each ddi As Object In tsm.DropDownItems
             If TypeOf ddi Is ToolStripSeparator Then Continue For
-            Dim tsmi As ToolStripMenuItem = DirectCast(ddi, ToolStripMenuItem)
-            tsmi.Font = fo
-            SetFontToolStripMenuItems(tsmi, fo)
+            ddi.Font = fo
+            If TypeOf ddi Is ToolStripMenuItem Then SetFontToolStripMenuItems(DirectCast(ddi, ToolStripMenuItem), fo)
         Next
     End Sub
     ''' <summary>

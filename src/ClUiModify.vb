@@ -335,9 +335,11 @@ Public Class ClUiModify
 
     Public Sub FormLayout2Settings(ByVal frm As Form)
 
-        ' Both Normal and Minimized are stored with state Normal and the current bounds.
+        ' Both Normal and Minimized are stored with state Normal and the normal bounds, which a
+        ' minimized form keeps in RestoreBounds.
         If (frm.WindowState = FormWindowState.Normal) Or (frm.WindowState = FormWindowState.Minimized) Then
-            Dim values As String = String.Concat(New String() {frm.Width.ToString(), ";", frm.Height.ToString(), ";", frm.Location.X.ToString(), ";", frm.Location.Y.ToString(), ";", Val(FormWindowState.Normal).ToString()})
+            Dim bounds As Rectangle = If(frm.WindowState = FormWindowState.Minimized, frm.RestoreBounds, frm.Bounds)
+            Dim values As String = String.Concat(New String() {bounds.Width.ToString(), ";", bounds.Height.ToString(), ";", bounds.X.ToString(), ";", bounds.Y.ToString(), ";", Val(FormWindowState.Normal).ToString()})
             UiSettingSet(LayoutName(frm), values)
         ElseIf (frm.WindowState = FormWindowState.Maximized) Then
             ' A maximized form keeps the bounds saved earlier and only its state field is changed.

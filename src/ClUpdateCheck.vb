@@ -58,6 +58,10 @@ Public Class ClUpdateCheck
             If dia Then MessageBox.Show("Error in downloaded version info" & vbCrLf & Wb.DocumentTitle, VersionCheck, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Exit Sub
         End If
+        If Wb.Document.GetElementById("sites-canvas-main-content") Is Nothing Then
+            If dia Then MessageBox.Show("Error in downloaded version info", VersionCheck, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            Exit Sub
+        End If
         Dim alltext As String = Wb.Document.GetElementById("sites-canvas-main-content").InnerText
         Dim separator() As Char = {vbCr}
         Dim parts() As String = alltext.Split(separator)

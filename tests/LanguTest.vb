@@ -111,13 +111,32 @@ Public Class LanguTest
     End Sub
 
     <Fact>
+    Public Sub UiTranslateLeavesBoundAndObjectComboBoxItems()
+        Dim frm As New Form With {.Name = "FrmT"}
+        Dim bound As New ComboBox With {.Name = "CbxUnit", .DataSource = New List(Of String) From {"Meter"}}
+        Dim objects As New ComboBox With {.Name = "CbxObjects"}
+        objects.Items.Add(New Version(1, 2))
+        frm.Controls.AddRange(New Control() {bound, objects})
+        frm.BindingContext = New BindingContext
+        Call New ClLangu(ClLangu.Language.en, ClLangu.Language.de).UiTranslate(frm)
+        Assert.Equal("Meter", bound.Items(0))
+        Assert.Equal(New Version(1, 2), objects.Items(0))
+    End Sub
+
+    <Fact>
     Public Sub SetFontReachesGridsToolStripsAndContextMenus()
         Dim tip As New ToolTip
         Dim frm As Form = TestForm(tip)
         Dim dgv As DataGridView = DirectCast(frm.Controls("DgvData"), DataGridView)
         dgv.Rows.Add("1")
+        Dim cms As ContextMenuStrip = DirectCast(frm.Controls("LvFiles"), ListView).ContextMenuStrip
+        Dim box As New ToolStripTextBox, subBox As New ToolStripTextBox
+        cms.Items.Add(box)
+        DirectCast(cms.Items(0), ToolStripMenuItem).DropDownItems.Add(subBox)
         Dim fo As New Font(FontFamily.GenericSansSerif, 20)
         Assert.True(New ClLangu(ClLangu.Language.en, ClLangu.Language.de).SetFont(frm, fo))
+        Assert.Same(fo, box.Font)
+        Assert.Same(fo, subBox.Font)
         Assert.Same(fo, frm.Controls("BtnOk").Font)
         Assert.Equal(fo.Height + 5, dgv.RowTemplate.Height)
         Assert.Equal(fo.Height + 5, dgv.Rows(0).Height)
