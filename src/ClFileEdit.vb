@@ -18,7 +18,7 @@ Public Class ClFileEdit
         Dim wFunc As Integer
         Dim pFrom As String
         Dim pTo As String
-        Dim fFlags As Int64
+        Dim fFlags As Short
         Dim fAborted As Boolean
         Dim hNameMaps As System.IntPtr
         Dim sProgress As String
@@ -81,9 +81,13 @@ Public Class ClFileEdit
                     myEncoderParameter = New System.Drawing.Imaging.EncoderParameter(myEncoder, Fix(System.Drawing.Imaging.EncoderValue.TransformRotate270))
                     myEncoderParameters.Param(0) = myEncoderParameter
                 End If
-                gs.Save(filename, jgpEncoder, myEncoderParameters)
-                sr.Close()
-                System.IO.File.Delete(tmp)
+                Try
+                    gs.Save(filename, jgpEncoder, myEncoderParameters)
+                Finally
+                    gs.Dispose()
+                    sr.Close()
+                    System.IO.File.Delete(tmp)
+                End Try
                 Return True
             ElseIf System.IO.Path.GetExtension(filename).ToLower = ".bmp" Or _
             System.IO.Path.GetExtension(filename).ToLower = ".tif" Or _
@@ -121,11 +125,13 @@ Public Class ClFileEdit
                     SaveImage(newGs, filename)
                 Catch ex As Exception
                     Return False
+                Finally
+                    dg.Dispose()
+                    sr.Close()
+                    newGs.Dispose()
+                    gs.Dispose()
+                    System.IO.File.Delete(tmp)
                 End Try
-                sr.Close()
-                newGs.Dispose()
-                gs.Dispose()
-                System.IO.File.Delete(tmp)
                 Return True
             Else
                 Return False
@@ -171,9 +177,13 @@ Public Class ClFileEdit
                     myEncoderParameter = New System.Drawing.Imaging.EncoderParameter(myEncoder, Fix(System.Drawing.Imaging.EncoderValue.TransformFlipVertical))
                     myEncoderParameters.Param(0) = myEncoderParameter
                 End If
-                gs.Save(filename, jgpEncoder, myEncoderParameters)
-                sr.Close()
-                System.IO.File.Delete(tmp)
+                Try
+                    gs.Save(filename, jgpEncoder, myEncoderParameters)
+                Finally
+                    gs.Dispose()
+                    sr.Close()
+                    System.IO.File.Delete(tmp)
+                End Try
                 Return True
             ElseIf System.IO.Path.GetExtension(filename).ToLower = ".bmp" Or _
             System.IO.Path.GetExtension(filename).ToLower = ".tif" Or _
@@ -207,11 +217,13 @@ Public Class ClFileEdit
                     SaveImage(newGs, filename)
                 Catch ex As Exception
                     Return False
+                Finally
+                    dg.Dispose()
+                    sr.Close()
+                    newGs.Dispose()
+                    gs.Dispose()
+                    System.IO.File.Delete(tmp)
                 End Try
-                sr.Close()
-                newGs.Dispose()
-                gs.Dispose()
-                System.IO.File.Delete(tmp)
                 Return True
             Else
                 Return False
@@ -354,7 +366,7 @@ Public Class ClFileEdit
         lpFileOp.pFrom = sFrom
         ' The target goes through the shell as a null-terminated list with a single entry.
         lpFileOp.pTo = targetpath & vbNullChar & vbNullChar
-        lpFileOp.fFlags = FOF_ALLOWUNDO
+        lpFileOp.fFlags = FOF_ALLOWUNDO + FLAGS
 
         Dim returnValue As Integer
         returnValue = SHFileOperation(lpFileOp)

@@ -330,7 +330,7 @@ Public Class ClLangu
         If te <> String.Empty And Not IsNumeric(te) And Not IsDate(te) Then
             If ContainsAlpha(te) Then     ' only litterals or potecially tooltips
                 TextTranslate(formName & control.Name & "Tip", te)
-                If te <> String.Empty Then Ttip.SetToolTip(control, RepStr(te))
+                If te <> String.Empty Then Ttip.SetToolTip(control, te)
             End If
         End If
     End Sub
@@ -353,9 +353,11 @@ Public Class ClLangu
     Private Sub ToolStripTranslate(ByVal ts As ToolStrip, ByVal tip As ToolTip)  ' translation toolstrip and dropdownlists
         For Each item As ToolStripItem In ts.Items      ' scan toolStrip since there is no Control.
             If item.Tag <> NoTranslation Then
+                Dim tipIsText As Boolean = (item.Text = item.ToolTipText)
                 TextTranslate(CurFormName & item.Name & "Text", item.Text)
-                ' A tooltip equal to the text is not looked up under its own "Tip" key.
-                If item.Text <> item.ToolTipText Then TextTranslate(CurFormName & item.Name & "Tip", item.ToolTipText)
+                ' A tooltip equal to the text is not looked up under its own "Tip" key: it takes
+                ' the translated text.
+                If tipIsText Then item.ToolTipText = item.Text Else TextTranslate(CurFormName & item.Name & "Tip", item.ToolTipText)
             End If
             If TypeOf item Is ToolStripDropDownButton Then   ' A toolstrip button
                 DropdownItemsModify(item)              ' now scan the dropdownmenu
@@ -380,15 +382,14 @@ Public Class ClLangu
         Try
             Dim i As Integer = 0
             ' Members are late-bound, because MenuStrip and ToolStrip items share no interface
-            ' with DropDownItems. An exception, for example from a non-menu item at the cast, ends
-            ' the loop for the rest of this level.
+            ' with DropDownItems. Only menu items have a shortcut; an exception ends the loop for
+            ' the rest of this level.
             Dim last As Integer = CInt(ddi.DropDownItems.Count - 1)
             For i = 0 To last
                 If TypeOf ddi.DropDownItems(i) Is ToolStripSeparator Then Continue For
                 If ddi.DropDownItems(i).Tag <> NoTranslation Then
                     TextTranslate(CurFormName & ddi.DropDownItems(i).Name & "Text", ddi.DropDownItems(i).Text)	      ' name of the dropdownitem
-                    Dim mnm As ToolStripMenuItem = CType(ddi.DropDownItems(i), ToolStripMenuItem)
-                    TextTranslate(CurFormName & mnm.Name & "Shortcut", mnm.ShortcutKeyDisplayString)
+                    If TypeOf ddi.DropDownItems(i) Is ToolStripMenuItem Then TextTranslate(CurFormName & ddi.DropDownItems(i).Name & "Shortcut", ddi.DropDownItems(i).ShortcutKeyDisplayString)
                     TextTranslate(CurFormName & ddi.DropDownItems(i).Name & "Tip", ddi.DropDownItems(i).ToolTipText)
                     DropdownItemsModify(ddi.DropDownItems.Item(i))      ' and now any dropdownitem in the dropdownitem
                 End If

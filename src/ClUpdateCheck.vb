@@ -83,7 +83,7 @@ Public Class ClUpdateCheck
                 End If
             Next
         Catch ex As Exception
-            MessageBox.Show(ex.Message, VersionCheck, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            If dia Then MessageBox.Show(ex.Message, VersionCheck, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Exit Sub
         End Try
         If ProgName.ToLower <> My.Application.Info.AssemblyName.ToLower _

@@ -29,7 +29,7 @@ typedef struct {
     int32_t wFunc;
     const char *pFrom;
     const char *pTo;
-    int64_t fFlags;
+    int16_t fFlags;
     int32_t fAborted;
     void *hNameMaps;
     const char *sProgress;
