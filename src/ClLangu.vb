@@ -267,7 +267,7 @@ Public Class ClLangu
         ' The form itself uses no prefix and its children use the form name. Form "FrmMain" gives
         ' key "FrmMainText", and its button "BtnOk" gives "FrmMainBtnOkText".
         If control.Name <> CurFormName Then formName = CurFormName
-        If control.Name <> String.Empty And control.Tag <> NoTranslation Then
+        If control.Name <> String.Empty And Not NoTranslation.Equals(control.Tag) Then
             If control.Text <> String.Empty Then
                 TextTranslate(formName & control.Name & "Text", control.Text)     'translates normal text in control
             End If
@@ -292,7 +292,7 @@ Public Class ClLangu
             For i As Integer = 0 To Count
                 If TypeOf ms.Items(i) Is ToolStripSeparator Then Continue For
                 Try
-                    If ms.Items(i).Tag <> NoTranslation Then ' is translation forbidden?
+                    If Not NoTranslation.Equals(ms.Items(i).Tag) Then ' is translation forbidden?
                         TextTranslate(CurFormName & ms.Items(i).Name & "Text", ms.Items(i).Text)      ' name of the dropdownitem	
                         ' Items that are not ToolStripMenuItem throw at this cast. Their text has
                         ' already been translated, and the inner Try moves on to the next item.
@@ -352,7 +352,7 @@ Public Class ClLangu
     End Sub
     Private Sub ToolStripTranslate(ByVal ts As ToolStrip, ByVal tip As ToolTip)  ' translation toolstrip and dropdownlists
         For Each item As ToolStripItem In ts.Items      ' scan toolStrip since there is no Control.
-            If item.Tag <> NoTranslation Then
+            If Not NoTranslation.Equals(item.Tag) Then
                 Dim tipIsText As Boolean = (item.Text = item.ToolTipText)
                 TextTranslate(CurFormName & item.Name & "Text", item.Text)
                 ' A tooltip equal to the text is not looked up under its own "Tip" key: it takes
@@ -368,7 +368,7 @@ Public Class ClLangu
         Try
             Dim Count As Integer = ms.Items.Count - 1
             For i As Integer = 0 To Count
-                If ms.Items(i).Tag <> NoTranslation Then
+                If Not NoTranslation.Equals(ms.Items(i).Tag) Then
                     TextTranslate(CurFormName & ms.Items(i).Name & "Text", ms.Items(i).Text)	      ' name of the dropdownitem	
                 End If
                 ' Sub-items are translated even when the top item is tagged "$notrans".
@@ -387,7 +387,7 @@ Public Class ClLangu
             Dim last As Integer = CInt(ddi.DropDownItems.Count - 1)
             For i = 0 To last
                 If TypeOf ddi.DropDownItems(i) Is ToolStripSeparator Then Continue For
-                If ddi.DropDownItems(i).Tag <> NoTranslation Then
+                If Not NoTranslation.Equals(ddi.DropDownItems(i).Tag) Then
                     TextTranslate(CurFormName & ddi.DropDownItems(i).Name & "Text", ddi.DropDownItems(i).Text)	      ' name of the dropdownitem
                     If TypeOf ddi.DropDownItems(i) Is ToolStripMenuItem Then TextTranslate(CurFormName & ddi.DropDownItems(i).Name & "Shortcut", ddi.DropDownItems(i).ShortcutKeyDisplayString)
                     TextTranslate(CurFormName & ddi.DropDownItems(i).Name & "Tip", ddi.DropDownItems(i).ToolTipText)

@@ -51,7 +51,7 @@ Public Class LanguTest
 
     Private Shared Function TestForm(ByVal tip As ToolTip) As Form
         Dim frm As New Form With {.Name = "FrmT", .Text = "Testformular"}
-        Dim btn As New Button With {.Name = "BtnOk", .Text = "Bestätigen"}
+        Dim btn As New Button With {.Name = "BtnOk", .Text = "Bestätigen", .Tag = 1}
         tip.SetToolTip(btn, "Bestätigen Sie")
         Dim keep As New Label With {.Name = "LblKeep", .Text = "Bleibt", .Tag = "$notrans"}
         Dim menu As New MenuStrip With {.Name = "MsMain"}
