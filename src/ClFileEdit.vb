@@ -101,32 +101,31 @@ Public Class ClFileEdit
                 Dim gs As New Bitmap(CType(sr, System.IO.Stream))
                 ' Width and height swap for a quarter turn, for example 800x600 becomes 600x800.
                 Dim newGs As New Bitmap(gs.Height, gs.Width, gs.PixelFormat)
-                Dim dg As System.Drawing.Graphics
-                ' Graphics.FromImage throws for indexed pixel formats. The outer Catch then
-                ' returns False.
-                dg = System.Drawing.Graphics.FromImage(newGs)
-
-                If rightturn = True Then
-                    ' The three points are where the source's top-left, top-right and bottom-left
-                    ' corners land. Sending top-left to (W,0) and bottom-left to (0,0) turns the
-                    ' image clockwise.
-                    dg.DrawImage(gs, New System.Drawing.Point() {New Point(newGs.Width, 0), _
-                    New Point(newGs.Width, newGs.Height), _
-                    New Point(0, 0)})
-                Else
-                    ' Top-left goes to (0,H) and top-right to (0,0), which turns the image
-                    ' counterclockwise.
-                    dg.DrawImage(gs, New System.Drawing.Point() {New Point(0, newGs.Height), _
-                    New Point(0, 0), _
-                    New Point(newGs.Width, newGs.Height)})
-                End If
-
+                Dim dg As System.Drawing.Graphics = Nothing
                 Try
+                    ' Graphics.FromImage throws for indexed pixel formats, and False is returned.
+                    dg = System.Drawing.Graphics.FromImage(newGs)
+
+                    If rightturn = True Then
+                        ' The three points are where the source's top-left, top-right and bottom-left
+                        ' corners land. Sending top-left to (W,0) and bottom-left to (0,0) turns the
+                        ' image clockwise.
+                        dg.DrawImage(gs, New System.Drawing.Point() {New Point(newGs.Width, 0), _
+                        New Point(newGs.Width, newGs.Height), _
+                        New Point(0, 0)})
+                    Else
+                        ' Top-left goes to (0,H) and top-right to (0,0), which turns the image
+                        ' counterclockwise.
+                        dg.DrawImage(gs, New System.Drawing.Point() {New Point(0, newGs.Height), _
+                        New Point(0, 0), _
+                        New Point(newGs.Width, newGs.Height)})
+                    End If
+
                     SaveImage(newGs, filename)
                 Catch ex As Exception
                     Return False
                 Finally
-                    dg.Dispose()
+                    If dg IsNot Nothing Then dg.Dispose()
                     sr.Close()
                     newGs.Dispose()
                     gs.Dispose()
@@ -197,28 +196,28 @@ Public Class ClFileEdit
                 Dim gs As New Bitmap(CType(sr, System.IO.Stream))
                 ' A flip keeps the size, so width and height are not swapped here.
                 Dim newGs As New Bitmap(gs.Width, gs.Height, gs.PixelFormat)
-                Dim dg As System.Drawing.Graphics
-                dg = System.Drawing.Graphics.FromImage(newGs)
-                If horizontal = True Then
-                    ' Top-left goes to (W,0) and top-right to (0,0), which mirrors the image
-                    ' left-right.
-                    dg.DrawImage(gs, New System.Drawing.Point() {New Point(newGs.Width, 0), _
-                    New Point(0, 0), _
-                    New Point(newGs.Width, newGs.Height)})
-                Else
-                    ' Top-left goes to (0,H) and bottom-left to (0,0), which mirrors the image
-                    ' top-bottom.
-                    dg.DrawImage(gs, New System.Drawing.Point() {New Point(0, newGs.Height), _
-                    New Point(newGs.Width, newGs.Height), _
-                    New Point(0, 0)})
-                End If
-
+                Dim dg As System.Drawing.Graphics = Nothing
                 Try
+                    dg = System.Drawing.Graphics.FromImage(newGs)
+                    If horizontal = True Then
+                        ' Top-left goes to (W,0) and top-right to (0,0), which mirrors the image
+                        ' left-right.
+                        dg.DrawImage(gs, New System.Drawing.Point() {New Point(newGs.Width, 0), _
+                        New Point(0, 0), _
+                        New Point(newGs.Width, newGs.Height)})
+                    Else
+                        ' Top-left goes to (0,H) and bottom-left to (0,0), which mirrors the image
+                        ' top-bottom.
+                        dg.DrawImage(gs, New System.Drawing.Point() {New Point(0, newGs.Height), _
+                        New Point(newGs.Width, newGs.Height), _
+                        New Point(0, 0)})
+                    End If
+
                     SaveImage(newGs, filename)
                 Catch ex As Exception
                     Return False
                 Finally
-                    dg.Dispose()
+                    If dg IsNot Nothing Then dg.Dispose()
                     sr.Close()
                     newGs.Dispose()
                     gs.Dispose()

@@ -73,6 +73,11 @@ Public Class FileEditTest
         Call New Bitmap(4, 4).Save(gif, ImageFormat.Gif)
         Assert.False(Fe.RotateImg(gif, True))
         Assert.False(Fe.FlipImg(gif, True))
+        Dim indexed As String = Path.Combine(Dir, "i.png")
+        Call New Bitmap(4, 4, PixelFormat.Format8bppIndexed).Save(indexed, ImageFormat.Png)
+        Assert.False(Fe.RotateImg(indexed, True))
+        Assert.False(Fe.FlipImg(indexed, True))
+        Assert.False(IO.File.Exists(Path.Combine(Dir, "iR90.tmp")))
     End Sub
 
     <Fact>
