@@ -58,11 +58,12 @@ Public Class ClUpdateCheck
             If dia Then MessageBox.Show("Error in downloaded version info" & vbCrLf & Wb.DocumentTitle, VersionCheck, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Exit Sub
         End If
-        If Wb.Document.GetElementById("sites-canvas-main-content") Is Nothing Then
+        Dim content = Wb.Document.GetElementById("sites-canvas-main-content")
+        If content Is Nothing Then
             If dia Then MessageBox.Show("Error in downloaded version info", VersionCheck, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Exit Sub
         End If
-        Dim alltext As String = Wb.Document.GetElementById("sites-canvas-main-content").InnerText
+        Dim alltext As String = content.InnerText
         Dim separator() As Char = {vbCr}
         Dim parts() As String = alltext.Split(separator)
         Dim parsedparts() As String
