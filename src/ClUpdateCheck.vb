@@ -67,14 +67,13 @@ Public Class ClUpdateCheck
         Dim separator() As Char = {vbCr}
         Dim parts() As String = alltext.Split(separator)
         Dim parsedparts() As String
-        Dim singleversion() As String
         Try
             For Each line As String In parts
                 line = line.Trim
                 If line.StartsWith(ProgNameId) Then
                     ProgName = Mid(line, Len(ProgNameId) + 1)
                 ElseIf line.StartsWith(VersionId) Then
-                    parsedparts = Mid(line, 9).Split(".")
+                    parsedparts = Mid(line, Len(VersionId) + 1).Split(".")
                     Major = Val(parsedparts(0))
                     Minor = Val(parsedparts(1))
                     Build = Val(parsedparts(2))
