@@ -64,7 +64,7 @@ Public Class ClFileEdit
                 ' The bitmap is read from the temp copy, so the original file can be saved over.
                 ' The stream must stay open while gs is in use, which is why sr is closed only
                 ' after Save.
-                Dim gs As New Bitmap(CType(sr, System.IO.Stream))
+                Dim gs As New Bitmap(sr)
 
                 Dim jgpEncoder As System.Drawing.Imaging.ImageCodecInfo = GetEncoderInfo("image/jpeg")
                 Dim myEncoder As System.Drawing.Imaging.Encoder = System.Drawing.Imaging.Encoder.Transformation
@@ -75,10 +75,10 @@ Public Class ClFileEdit
                 If rightturn = True Then
                     ' The JPEG encoder applies the rotation itself through the Transformation
                     ' parameter, instead of redrawing the pixels.
-                    myEncoderParameter = New System.Drawing.Imaging.EncoderParameter(myEncoder, Fix(System.Drawing.Imaging.EncoderValue.TransformRotate90))
+                    myEncoderParameter = New System.Drawing.Imaging.EncoderParameter(myEncoder, System.Drawing.Imaging.EncoderValue.TransformRotate90)
                     myEncoderParameters.Param(0) = myEncoderParameter
                 Else
-                    myEncoderParameter = New System.Drawing.Imaging.EncoderParameter(myEncoder, Fix(System.Drawing.Imaging.EncoderValue.TransformRotate270))
+                    myEncoderParameter = New System.Drawing.Imaging.EncoderParameter(myEncoder, System.Drawing.Imaging.EncoderValue.TransformRotate270)
                     myEncoderParameters.Param(0) = myEncoderParameter
                 End If
                 Try
@@ -98,7 +98,7 @@ Public Class ClFileEdit
                 My.Computer.FileSystem.CopyFile(filename, tmp, True)
                 Threading.Thread.Sleep(100)
                 Dim sr As New System.IO.FileStream(tmp, System.IO.FileMode.Open, System.IO.FileAccess.Read)
-                Dim gs As New Bitmap(CType(sr, System.IO.Stream))
+                Dim gs As New Bitmap(sr)
                 ' Width and height swap for a quarter turn, for example 800x600 becomes 600x800.
                 Dim newGs As New Bitmap(gs.Height, gs.Width, gs.PixelFormat)
                 Dim dg As System.Drawing.Graphics = Nothing
@@ -159,7 +159,7 @@ Public Class ClFileEdit
                 ' The stream stays open until after Save, because the bitmap reads from it.
                 Dim sr As New System.IO.FileStream(tmp, System.IO.FileMode.Open, System.IO.FileAccess.Read)
 
-                Dim gs As New Bitmap(CType(sr, System.IO.Stream))
+                Dim gs As New Bitmap(sr)
 
                 Dim jgpEncoder As System.Drawing.Imaging.ImageCodecInfo = GetEncoderInfo("image/jpeg")
                 Dim myEncoder As System.Drawing.Imaging.Encoder = System.Drawing.Imaging.Encoder.Transformation
@@ -169,11 +169,11 @@ Public Class ClFileEdit
                 'Save the new jepg with the RotateNoneFlipx
                 If horizontal = True Then
                     'Flipx
-                    myEncoderParameter = New System.Drawing.Imaging.EncoderParameter(myEncoder, Fix(System.Drawing.Imaging.EncoderValue.TransformFlipHorizontal))
+                    myEncoderParameter = New System.Drawing.Imaging.EncoderParameter(myEncoder, System.Drawing.Imaging.EncoderValue.TransformFlipHorizontal)
                     myEncoderParameters.Param(0) = myEncoderParameter
                 Else
                     'Flipy
-                    myEncoderParameter = New System.Drawing.Imaging.EncoderParameter(myEncoder, Fix(System.Drawing.Imaging.EncoderValue.TransformFlipVertical))
+                    myEncoderParameter = New System.Drawing.Imaging.EncoderParameter(myEncoder, System.Drawing.Imaging.EncoderValue.TransformFlipVertical)
                     myEncoderParameters.Param(0) = myEncoderParameter
                 End If
                 Try
@@ -193,7 +193,7 @@ Public Class ClFileEdit
                 My.Computer.FileSystem.CopyFile(filename, tmp, True)
                 Threading.Thread.Sleep(100)
                 Dim sr As New System.IO.FileStream(tmp, System.IO.FileMode.Open, System.IO.FileAccess.Read)
-                Dim gs As New Bitmap(CType(sr, System.IO.Stream))
+                Dim gs As New Bitmap(sr)
                 ' A flip keeps the size, so width and height are not swapped here.
                 Dim newGs As New Bitmap(gs.Width, gs.Height, gs.PixelFormat)
                 Dim dg As System.Drawing.Graphics = Nothing
@@ -302,7 +302,7 @@ Public Class ClFileEdit
     Private Sub SaveTiffWithoutCompression(ByVal image As System.Drawing.Image, ByVal filename As String)
         Dim eps As New System.Drawing.Imaging.EncoderParameters(1)
         ' The TIFF is written uncompressed.
-        eps.Param(0) = New System.Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.Compression, Fix(System.Drawing.Imaging.EncoderValue.CompressionNone))
+        eps.Param(0) = New System.Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.Compression, System.Drawing.Imaging.EncoderValue.CompressionNone)
         Dim ici As System.Drawing.Imaging.ImageCodecInfo = GetEncoderInfo("image/tiff")
         image.Save(filename, ici, eps)
     End Sub
