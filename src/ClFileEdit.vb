@@ -66,7 +66,7 @@ Public Class ClFileEdit
                 ' after Save.
                 Dim gs As New Bitmap(sr)
 
-                Dim jgpEncoder As System.Drawing.Imaging.ImageCodecInfo = GetEncoderInfo("image/jpeg")
+                Dim jpgEncoder As System.Drawing.Imaging.ImageCodecInfo = GetEncoderInfo("image/jpeg")
                 Dim myEncoder As System.Drawing.Imaging.Encoder = System.Drawing.Imaging.Encoder.Transformation
                 Dim myEncoderParameters As New System.Drawing.Imaging.EncoderParameters(1)
                 Dim myEncoderParameter As System.Drawing.Imaging.EncoderParameter
@@ -82,7 +82,7 @@ Public Class ClFileEdit
                     myEncoderParameters.Param(0) = myEncoderParameter
                 End If
                 Try
-                    gs.Save(filename, jgpEncoder, myEncoderParameters)
+                    gs.Save(filename, jpgEncoder, myEncoderParameters)
                 Finally
                     gs.Dispose()
                     sr.Close()
@@ -161,7 +161,7 @@ Public Class ClFileEdit
 
                 Dim gs As New Bitmap(sr)
 
-                Dim jgpEncoder As System.Drawing.Imaging.ImageCodecInfo = GetEncoderInfo("image/jpeg")
+                Dim jpgEncoder As System.Drawing.Imaging.ImageCodecInfo = GetEncoderInfo("image/jpeg")
                 Dim myEncoder As System.Drawing.Imaging.Encoder = System.Drawing.Imaging.Encoder.Transformation
                 Dim myEncoderParameters As New System.Drawing.Imaging.EncoderParameters(1)
                 Dim myEncoderParameter As System.Drawing.Imaging.EncoderParameter
@@ -177,7 +177,7 @@ Public Class ClFileEdit
                     myEncoderParameters.Param(0) = myEncoderParameter
                 End If
                 Try
-                    gs.Save(filename, jgpEncoder, myEncoderParameters)
+                    gs.Save(filename, jpgEncoder, myEncoderParameters)
                 Finally
                     gs.Dispose()
                     sr.Close()
@@ -481,7 +481,7 @@ Public Class ClFileEdit
     ''' C:\...\file.txt (15). The last form is returned even if it is still longer than maxlen.
     ''' </summary>
     Public Function ShortName(ByVal fullpath As String, ByVal maxlen As Integer) As String
-        Dim vrstitems() As String
+        Dim pathitems() As String
         Dim maxitem As Integer
         Dim shortitem As String
         Dim slashPrefix As String = String.Empty
@@ -492,18 +492,18 @@ Public Class ClFileEdit
             fullpath = fullpath.Substring(2)
             slashPrefix = DoubleSlash
         End If
-        vrstitems = (fullpath.Split("\"c))
-        maxitem = vrstitems.GetLength(0) - 1
+        pathitems = (fullpath.Split("\"c))
+        maxitem = pathitems.GetLength(0) - 1
         ' A path without an extension counts as a folder, so a folder name containing a dot is
         ' handled as a file.
         If System.IO.Path.GetExtension(fullpath) = String.Empty Then
             'Geen file
-            If Len(fullpath) > maxlen And vrstitems.GetLength(0) > 2 Then
+            If Len(fullpath) > maxlen And pathitems.GetLength(0) > 2 Then
                 shortitem = System.IO.Path.GetPathRoot(fullpath) & "...\" & _
-                vrstitems((maxitem - 1)) & System.IO.Path.DirectorySeparatorChar & vrstitems(maxitem)
+                pathitems((maxitem - 1)) & System.IO.Path.DirectorySeparatorChar & pathitems(maxitem)
                 If Len(shortitem) > maxlen Then
                     shortitem = System.IO.Path.GetPathRoot(fullpath) & "...\" & _
-                    vrstitems(maxitem)
+                    pathitems(maxitem)
                 End If
                 ShortName = shortitem
             Else
@@ -511,19 +511,19 @@ Public Class ClFileEdit
             End If
         Else
             'Wel file
-            If Len(fullpath) > maxlen And vrstitems.GetLength(0) > 3 Then
+            If Len(fullpath) > maxlen And pathitems.GetLength(0) > 3 Then
                 shortitem = System.IO.Path.GetPathRoot(fullpath) & "...\" & _
-                vrstitems((maxitem - 2)) & System.IO.Path.DirectorySeparatorChar & _
-                vrstitems((maxitem - 1)) & System.IO.Path.DirectorySeparatorChar & _
-                vrstitems(maxitem)
+                pathitems((maxitem - 2)) & System.IO.Path.DirectorySeparatorChar & _
+                pathitems((maxitem - 1)) & System.IO.Path.DirectorySeparatorChar & _
+                pathitems(maxitem)
                 If Len(shortitem) > maxlen Then
                     shortitem = System.IO.Path.GetPathRoot(fullpath) & "...\" & _
-                    vrstitems((maxitem - 1)) & System.IO.Path.DirectorySeparatorChar & _
-                    vrstitems(maxitem)
+                    pathitems((maxitem - 1)) & System.IO.Path.DirectorySeparatorChar & _
+                    pathitems(maxitem)
                 End If
                 If Len(shortitem) > maxlen Then
                     shortitem = System.IO.Path.GetPathRoot(fullpath) & "...\" & _
-                    vrstitems(maxitem)
+                    pathitems(maxitem)
                 End If
                 ShortName = shortitem
             Else
