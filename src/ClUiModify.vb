@@ -22,8 +22,7 @@ Public Class ClUiModify
 
         Dim temp As String = columnLayouts.Widths
         Vis = columnLayouts.Visible
-        Dim stemp = columnLayouts.Displayorder.ToString()
-        DisplayOrder = stemp.Split(New Char() {";"c})
+        DisplayOrder = columnLayouts.Displayorder.Split(New Char() {";"c})
         If Not (temp = String.Empty) Then
             Dim values() As String
             values = temp.Split(New Char() {";"c})
@@ -70,7 +69,7 @@ Public Class ClUiModify
         ColumnLayout.Visible = String.Empty
         ColumnLayout.Displayorder = String.Empty
         Dim txt As String
-        txt = UiSettingGet(name & "Layout").ToString
+        txt = UiSettingGet(name & "Layout")
         Dim strings() As String
 
         ' Stored form is "widths/visible/order", for example "120;60;0;/110/0;2;1;". Any missing
@@ -246,8 +245,7 @@ Public Class ClUiModify
 
         Dim temp As String = columnLayouts.Widths
         Vis = columnLayouts.Visible
-        Dim stemp = columnLayouts.Displayorder.ToString()
-        DisplayOrder = stemp.Split(New Char() {";"c})
+        DisplayOrder = columnLayouts.Displayorder.Split(New Char() {";"c})
         If Not (temp = String.Empty) Then
             Dim values() As String
             values = temp.Split(New Char() {";"c})
@@ -288,7 +286,7 @@ Public Class ClUiModify
     Public Sub FormLayoutFromSettings(ByVal frm As Form)
         Dim v() As String, Left As Integer, top As Integer, Width As Integer, Height As Integer, State As Integer, Values As String
 
-        Values = UiSettingGet(LayoutName(frm)).ToString
+        Values = UiSettingGet(LayoutName(frm))
         v = Values.Split(New Char() {";"c})
 
         ' No stored value splits to one element, so the form opens at the Windows default
@@ -339,18 +337,18 @@ Public Class ClUiModify
         ' minimized form keeps in RestoreBounds.
         If (frm.WindowState = FormWindowState.Normal) Or (frm.WindowState = FormWindowState.Minimized) Then
             Dim bounds As Rectangle = If(frm.WindowState = FormWindowState.Minimized, frm.RestoreBounds, frm.Bounds)
-            Dim values As String = String.Concat(New String() {bounds.Width.ToString(), ";", bounds.Height.ToString(), ";", bounds.X.ToString(), ";", bounds.Y.ToString(), ";", Val(FormWindowState.Normal).ToString()})
+            Dim values As String = bounds.Width & ";" & bounds.Height & ";" & bounds.X & ";" & bounds.Y & ";" & CInt(FormWindowState.Normal)
             UiSettingSet(LayoutName(frm), values)
         ElseIf (frm.WindowState = FormWindowState.Maximized) Then
             ' A maximized form keeps the bounds saved earlier and only its state field is changed.
             ' This way, un-maximizing next session returns to the last normal size.
-            Dim values As String = UiSettingGet(LayoutName(frm)).ToString()
+            Dim values As String = UiSettingGet(LayoutName(frm))
             Dim v As String() = values.Split(New Char() {";"c})
             If v.Length < 5 Then
                 v = ";;;;".Split(New Char() {";"c})
             End If
-            v(4) = Val(FormWindowState.Maximized).ToString()
-            UiSettingSet(LayoutName(frm), String.Concat(v(0), ";", v(1), ";", v(2), ";", v(3), ";", v(4)))
+            v(4) = CInt(FormWindowState.Maximized).ToString()
+            UiSettingSet(LayoutName(frm), v(0) & ";" & v(1) & ";" & v(2) & ";" & v(3) & ";" & v(4))
         End If
     End Sub
 
@@ -451,15 +449,15 @@ Public Class ClUiModify
         Public Data As String
     End Structure
 
-    Private Function UiSettingsKey() As String
+    Private Function UiSettingsFile() As String
         ' GetDirectoryName drops the last folder of the per-user application data path, so the
         ' file sits one level above it.
         Return Path.GetDirectoryName(SpecialDirectories.CurrentUserApplicationData) & Path.DirectorySeparatorChar & "UiSettings.txt"
     End Function
     Private Sub UiSettingsRead()
         ' Without a file the list starts empty and every lookup returns an empty string.
-        If File.Exists(UiSettingsKey) Then
-            Dim reader As StreamReader = New StreamReader(UiSettingsKey)
+        If File.Exists(UiSettingsFile) Then
+            Dim reader As StreamReader = New StreamReader(UiSettingsFile)
             While Not reader.EndOfStream
                 Dim rLine As String = reader.ReadLine()
                 ' Each line is key, tab, data. Lines without a tab fail on parts(1) and are
@@ -519,7 +517,7 @@ Public Class ClUiModify
         ' the next successful save.
         Try
             'open file
-            fileStream = New FileStream(UiSettingsKey, FileMode.Create, FileAccess.Write)
+            fileStream = New FileStream(UiSettingsFile, FileMode.Create, FileAccess.Write)
             writer = New StreamWriter(fileStream)
             For Each uiSetting In UiSettings
                 writer.WriteLine(uiSetting.Key & vbTab & uiSetting.Data)
