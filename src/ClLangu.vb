@@ -326,7 +326,7 @@ Public Class ClLangu
     Private Sub TooltipTranslate(ByVal Ttip As ToolTip, ByVal control As Control)      ' translate associated tooltip text to control
         Dim formName As String = String.Empty
         If control.Name <> CurFormName Then formName = CurFormName
-        Dim te As String = New String(Ttip.GetToolTip(control))
+        Dim te As String = Ttip.GetToolTip(control)
         If te <> String.Empty And Not IsNumeric(te) And Not IsDate(te) Then
             If ContainsAlpha(te) Then     ' only litterals or potecially tooltips
                 TextTranslate(formName & control.Name & "Tip", te)
@@ -384,7 +384,7 @@ Public Class ClLangu
             ' Members are late-bound, because MenuStrip and ToolStrip items share no interface
             ' with DropDownItems. Only menu items have a shortcut; an exception ends the loop for
             ' the rest of this level.
-            Dim last As Integer = CInt(ddi.DropDownItems.Count - 1)
+            Dim last As Integer = ddi.DropDownItems.Count - 1
             For i = 0 To last
                 If TypeOf ddi.DropDownItems(i) Is ToolStripSeparator Then Continue For
                 If Not NoTranslation.Equals(ddi.DropDownItems(i).Tag) Then
