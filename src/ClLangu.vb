@@ -89,30 +89,30 @@ Public Class ClLangu
     End Sub
     Private Sub CheckTranslation()      ' scan master language for completeness
         ' only in testmode
-        Dim Tx1 As String
-        Dim Lage() As String
+        Dim line As String
+        Dim fields() As String
         Dim ctrl As String
         Dim msg As String
         ' Every key of the home-language file that is missing from the foreign buffer is written
         ' to the console as key TAB *** [TAB control text]. That is the file layout, ready to
         ' paste.
-        For Each Tx1 In MTxtBuf
+        For Each line In MTxtBuf
             ' search for the first tab in the line, okay with or without comment
-            If Not Tx1.StartsWith("'") Then      ' only evaluate lines which are not comments
-                Lage = Tx1.Split(CChar(vbTab))  ' split line into pieces
+            If Not line.StartsWith("'") Then      ' only evaluate lines which are not comments
+                fields = line.Split(CChar(vbTab))  ' split line into pieces
                 ' is there a control available?
                 ctrl = String.Empty
-                If Lage.Length > 2 Then ctrl = Lage(2)
-                If LanguagefileGetText(Lage(0), FTxtBuf, ctrl) = String.Empty Then
+                If fields.Length > 2 Then ctrl = fields(2)
+                If LanguagefileGetText(fields(0), FTxtBuf, ctrl) = String.Empty Then
                     ' build a message to the programmer
-                    msg = Lage(0) & vbTab & "***"
-                    If Lage.Length > 2 Then msg &= vbTab & Lage(2)
+                    msg = fields(0) & vbTab & "***"
+                    If fields.Length > 2 Then msg &= vbTab & fields(2)
                     ' send message to programmer
-                    If Not Tnotify.Contains(Lage(0)) Then
-                        Tnotify.Add(Lage(0))
+                    If Not Tnotify.Contains(fields(0)) Then
+                        Tnotify.Add(fields(0))
                         Console.WriteLine(msg)    ' write message only once
                         If Not SuppressMessage Then
-                            If MessageBox.Show("Missing key: " & " " & (Lage(0)) & vbNewLine & vbNewLine & _
+                            If MessageBox.Show("Missing key: " & " " & (fields(0)) & vbNewLine & vbNewLine & _
                                                 "In file: " & Languagefile(FLang) & vbNewLine & _
                                                 "Copy missing entries from console" & vbNewLine & vbNewLine & _
                                                 "Show more messages?", "Text not found", _
@@ -135,12 +135,12 @@ Public Class ClLangu
     Private Sub Languagefile2Buffer(ByVal language As String, ByVal buffer As StringCollection) ' delivers file as buffer
         ' The whole file is read once. Each lookup later scans the buffer line by line.
         ' StreamReader reads UTF-8 unless a byte order mark says otherwise.
-        Dim Lang As New StreamReader(Languagefile(language))
-        While (Not Lang.EndOfStream)
-            Dim line As String = Lang.ReadLine
+        Dim reader As New StreamReader(Languagefile(language))
+        While (Not reader.EndOfStream)
+            Dim line As String = reader.ReadLine
             buffer.Add(line)
         End While
-        Lang.Close()
+        reader.Close()
     End Sub
     ''' <summary>
     ''' A buffer line is key TAB text, with an optional third column holding the control text. The
@@ -221,9 +221,9 @@ Public Class ClLangu
                             SuppressMessage = True
                         End If
                     End If
-                    Dim MA As String = key & vbTab & "***"
-                    If controltext <> String.Empty Then MA &= vbTab & controltext
-                    Console.WriteLine(MA)    ' create a list of not found text in foreign language
+                    Dim msg As String = key & vbTab & "***"
+                    If controltext <> String.Empty Then msg &= vbTab & controltext
+                    Console.WriteLine(msg)    ' create a list of not found text in foreign language
                 End If
             End If
             ' When the foreign language is English the English buffer was never loaded, so this
