@@ -102,7 +102,7 @@ Public Class ClUiModify
     Public Sub ListViewLayout2Settings(ByVal lv As ListView, Optional ByVal version As String = "")
 
         Try
-            Dim ColumnLayout As ColumnLayouts, widths() As String, i As Integer, VisiblePattern As String, j As Integer, Vis As String, k As Integer, DisplayOrder As String
+            Dim ColumnLayout As ColumnLayouts, widths() As String, i As Integer, VisiblePattern As String, j As Integer, k As Integer, DisplayOrder As String
 
             ColumnLayout = GetViewSettings(lv.Name & version)
             Dim temp As String = ColumnLayout.Widths
@@ -138,15 +138,13 @@ Public Class ClUiModify
                 temp &= widths(j).ToString & ";"
             Next
 
-            Vis = VisiblePattern
-
             DisplayOrder = String.Empty
             For k = 0 To lv.Columns.Count - 1
                 DisplayOrder &= lv.Columns(k).DisplayIndex.ToString & ";"
             Next
 
             ColumnLayout.Widths = temp
-            ColumnLayout.Visible = Vis
+            ColumnLayout.Visible = VisiblePattern
             ColumnLayout.Displayorder = DisplayOrder
             SetViewSettings(lv.Name & version, ColumnLayout)
         Catch ex As Exception
@@ -188,7 +186,7 @@ Public Class ClUiModify
     Public Sub DataGridViewLayout2Settings(ByVal dgv As DataGridView)
 
         Try
-            Dim ColumnLayout As ColumnLayouts, widths() As String, i As Integer, visiblepattern As String, j As Integer, vis As String, k As Integer, DisplayOrder As String
+            Dim ColumnLayout As ColumnLayouts, widths() As String, i As Integer, visiblepattern As String, j As Integer, k As Integer, DisplayOrder As String
             ' Grids are keyed by Name alone, so a ListView with the same name and no version
             ' shares the entry.
             ColumnLayout = GetViewSettings(dgv.Name)
@@ -221,15 +219,13 @@ Public Class ClUiModify
                 temp &= widths(j).ToString & ";"
             Next
 
-            vis = visiblepattern
-
             DisplayOrder = String.Empty
             For k = 0 To dgv.Columns.Count - 1
                 DisplayOrder &= dgv.Columns(k).DisplayIndex.ToString & ";"
             Next
 
             ColumnLayout.Widths = temp
-            ColumnLayout.Visible = vis
+            ColumnLayout.Visible = visiblepattern
             ColumnLayout.Displayorder = DisplayOrder
             SetViewSettings(dgv.Name, ColumnLayout)
 
