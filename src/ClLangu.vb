@@ -308,9 +308,10 @@ Public Class ClLangu
         End Try
     End Sub
     Private Sub ComboBoxTranslate(ByVal box As ComboBox)      ' translate the items of a combobox
+        ' A bound list's items can't be replaced, and only strings are translated.
+        If box.DataSource IsNot Nothing Then Exit Sub
         For i As Integer = 0 To box.Items.Count - 1
-            ' Only strings are translated, and a bound list's items can't be replaced.
-            If box.DataSource IsNot Nothing Or Not TypeOf box.Items(i) Is String Then Continue For
+            If Not TypeOf box.Items(i) Is String Then Continue For
             Dim tc As String = CStr(box.Items(i))
             ' Items are keyed by position, for example "FrmMainCbxUnitBox0". Inserting or
             ' reordering items shifts every later key.
